@@ -16,7 +16,7 @@ Module Module1
     ''' <summary>
     ''' Every argument name is matched case-insensitively.
     ''' </summary>
-    Private Const SCOIC = StringComparison.OrdinalIgnoreCase
+    Private Const SCOIC As StringComparison = StringComparison.OrdinalIgnoreCase
 
     Private Enum ToDoEnum
         [Nothing]
