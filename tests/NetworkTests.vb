@@ -1,0 +1,96 @@
+Imports System.Net
+Imports System.Net.Sockets
+
+Public Class NetworkTests
+
+    ''' <summary>
+    ''' Pings 127.0.0.1 inside a network namespace of the test's own, whose lo starts down: no reply.
+    ''' </summary>
+    Private Sub InNamespace(ByVal Test As Action(Of String))
+        Dim Ns As String = "hwaitfor-ping-" & Environment.ProcessId
+        Shell("ip", "netns", "add", Ns)
+        Try
+            Test(Ns)
+        Finally
+            Shell("ip", "netns", "delete", Ns)
+        End Try
+    End Sub
+
+    Private Function StartIn(ByVal Ns As String, ParamArray Args() As String) As Process
+        Return Start({"ip", "netns", "exec", Ns}.Concat(Mono(Args)))
+    End Function
+
+    Private Sub SetLo(ByVal Ns As String, ByVal State As String)
+        Shell("ip", "netns", "exec", Ns, "ip", "link", "set", "lo", State)
+    End Sub
+
+    <Fact>
+    Public Sub PingNoReplyThenReply()
+        InNamespace(
+            Sub(Ns)
+                Dim NoReply = StartIn(Ns, "PingNoReply:127.0.0.1", "Wait:50", "GiveUp:20")
+                Dim R = Finish(NoReply)
+                Assert.Equal(0, R.Code)
+                Assert.Contains("Ping NoReply.", R.Output)
+
+                Dim Reply = StartIn(Ns, "PingReply:127.0.0.1", "GiveUp:20")
+                Thread.Sleep(1500)
+                Assert.False(Reply.HasExited, "a reply with lo down")
+                SetLo(Ns, "up")
+                R = Finish(Reply)
+                Assert.Equal(0, R.Code)
+                Assert.Contains("Ping Reply.", R.Output)
+            End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub PingUpAndDownNeedAChangeOfState()
+        InNamespace(
+            Sub(Ns)
+                Dim Up = StartIn(Ns, "PingUp:127.0.0.1", "Wait:100", "GiveUp:20")
+                Thread.Sleep(1500)
+                SetLo(Ns, "up")
+                Dim R = Finish(Up)
+                Assert.Equal(0, R.Code)
+                Assert.Contains("PingUp.", R.Output)
+
+                ' A target that answers from the start is no transition to up.
+                R = Run({"ip", "netns", "exec", Ns}.Concat(Mono("PingUp:127.0.0.1", "Wait:100", "GiveUp:3")))
+                Assert.Equal(1, R.Code)
+
+                Dim Down = StartIn(Ns, "PingDown:127.0.0.1", "Wait:100", "GiveUp:20")
+                Thread.Sleep(1500)
+                SetLo(Ns, "down")
+                R = Finish(Down)
+                Assert.Equal(0, R.Code)
+                Assert.Contains("PingDown.", R.Output)
+            End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub PortOpenThenClosed()
+        Dim Listener As New TcpListener(IPAddress.Loopback, 0)
+        Listener.Start()
+        Dim Port As Integer = CType(Listener.LocalEndpoint, IPEndPoint).Port
+        Listener.Stop()
+
+        Dim Open = Start(Mono("PortOpen:127.0.0.1:" & Port, "Wait:100", "GiveUp:20"))
+        Thread.Sleep(1500)
+        Assert.False(Open.HasExited, "open before the listener")
+        Listener = New TcpListener(IPAddress.Loopback, Port)
+        Listener.Start()
+        Dim R = Finish(Open)
+        Assert.Equal(0, R.Code)
+        Assert.Contains("PortOpen.", R.Output)
+
+        ' localhost goes through the name lookup.
+        Dim Closed = Start(Mono("PortClose:localhost:" & Port, "Wait:100", "GiveUp:20"))
+        Thread.Sleep(1500)
+        Assert.False(Closed.HasExited, "closed while listening")
+        Listener.Stop()
+        R = Finish(Closed)
+        Assert.Equal(0, R.Code)
+        Assert.Contains("PortClosed.", R.Output)
+    End Sub
+
+End Class
