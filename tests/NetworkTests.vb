@@ -4,10 +4,10 @@ Imports System.Net.Sockets
 Public Class NetworkTests
 
     ''' <summary>
-    ''' Pings 127.0.0.1 inside a network namespace of the test's own, whose lo starts down: no reply.
+    ''' Runs inside a network namespace of the test's own, whose lo starts down: 127.0.0.1 gives no reply.
     ''' </summary>
     Private Sub InNamespace(ByVal Test As Action(Of String))
-        Dim Ns As String = "hwaitfor-ping-" & Environment.ProcessId
+        Dim Ns As String = "hwaitfor-" & Environment.ProcessId
         Shell("ip", "netns", "add", Ns)
         Try
             Test(Ns)
@@ -20,8 +20,8 @@ Public Class NetworkTests
         Return Start({"ip", "netns", "exec", Ns}.Concat(Mono(Args)))
     End Function
 
-    Private Sub SetLo(ByVal Ns As String, ByVal State As String)
-        Shell("ip", "netns", "exec", Ns, "ip", "link", "set", "lo", State)
+    Private Sub SetLink(ByVal Ns As String, ByVal Link As String, ByVal State As String)
+        Shell("ip", "netns", "exec", Ns, "ip", "link", "set", Link, State)
     End Sub
 
     <Fact>
@@ -36,7 +36,7 @@ Public Class NetworkTests
                 Dim Reply = StartIn(Ns, "PingReply:127.0.0.1", "GiveUp:20")
                 Thread.Sleep(1500)
                 Assert.False(Reply.HasExited, "a reply with lo down")
-                SetLo(Ns, "up")
+                SetLink(Ns, "lo", "up")
                 R = Finish(Reply)
                 Assert.Equal(0, R.Code)
                 Assert.Contains("Ping Reply.", R.Output)
@@ -49,21 +49,46 @@ Public Class NetworkTests
             Sub(Ns)
                 Dim Up = StartIn(Ns, "PingUp:127.0.0.1", "Wait:100", "GiveUp:20")
                 Thread.Sleep(1500)
-                SetLo(Ns, "up")
+                SetLink(Ns, "lo", "up")
                 Dim R = Finish(Up)
                 Assert.Equal(0, R.Code)
                 Assert.Contains("PingUp.", R.Output)
 
                 ' A target that answers from the start is no transition to up.
-                R = Run({"ip", "netns", "exec", Ns}.Concat(Mono("PingUp:127.0.0.1", "Wait:100", "GiveUp:3")))
+                R = Finish(StartIn(Ns, "PingUp:127.0.0.1", "Wait:100", "GiveUp:3"))
                 Assert.Equal(1, R.Code)
 
                 Dim Down = StartIn(Ns, "PingDown:127.0.0.1", "Wait:100", "GiveUp:20")
                 Thread.Sleep(1500)
-                SetLo(Ns, "down")
+                SetLink(Ns, "lo", "down")
                 R = Finish(Down)
                 Assert.Equal(0, R.Code)
                 Assert.Contains("PingDown.", R.Output)
+            End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub NetworkConnectedThenDisConnected()
+        ' Through the WMI stand-in in stubs/: a veth pair whose hwaitfor0 end the test switches.
+        InNamespace(
+            Sub(Ns)
+                Shell("ip", "netns", "exec", Ns, "ip", "link", "add", "hwaitfor0", "type", "veth", "peer", "name", "hwaitfor1")
+                SetLink(Ns, "hwaitfor1", "up")
+                Assert.Equal(1, Finish(StartIn(Ns, "NetworkConnected:hwaitfor0", "GiveUp:2")).Code)
+                Dim Connected = StartIn(Ns, "NetworkConnected:HWAITFOR0", "Wait:100", "GiveUp:20")
+                Thread.Sleep(1500)
+                SetLink(Ns, "hwaitfor0", "up")
+                Dim R = Finish(Connected)
+                Assert.Equal(0, R.Code)
+                Assert.Contains("Network connected.", R.Output)
+
+                Assert.Equal(1, Finish(StartIn(Ns, "NetworkDisConnected:hwaitfor0", "GiveUp:2")).Code)
+                Dim DisConnected = StartIn(Ns, "NetworkDisConnected:hwaitfor0", "Wait:100", "GiveUp:20")
+                Thread.Sleep(1500)
+                SetLink(Ns, "hwaitfor0", "down")
+                R = Finish(DisConnected)
+                Assert.Equal(0, R.Code)
+                Assert.Contains("Network disconnected.", R.Output)
             End Sub)
     End Sub
 
