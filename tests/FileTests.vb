@@ -7,17 +7,6 @@ Public Class FileTests
         Directory.Delete(Folder, True)
     End Sub
 
-    ''' <summary>
-    ''' Starts the wait, checks that it is still waiting, makes the change and reads how it ended.
-    ''' </summary>
-    Private Function WaitThrough(ByVal Change As Action, ParamArray Args() As String) As Result
-        Dim P = Start(Mono(Args.Concat({"Wait:100", "GiveUp:20"}).ToArray))
-        Thread.Sleep(1500)
-        Assert.False(P.HasExited, String.Join(" ", Args) & " ended before the change")
-        Change()
-        Return Finish(P)
-    End Function
-
     <Fact>
     Public Sub FileExistAndGone()
         Dim F As String = Path.Combine(Folder, "a")

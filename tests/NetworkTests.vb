@@ -99,21 +99,13 @@ Public Class NetworkTests
         Dim Port As Integer = CType(Listener.LocalEndpoint, IPEndPoint).Port
         Listener.Stop()
 
-        Dim Open = Start(Mono("PortOpen:127.0.0.1:" & Port, "Wait:100", "GiveUp:20"))
-        Thread.Sleep(1500)
-        Assert.False(Open.HasExited, "open before the listener")
         Listener = New TcpListener(IPAddress.Loopback, Port)
-        Listener.Start()
-        Dim R = Finish(Open)
+        Dim R = WaitThrough(AddressOf Listener.Start, "PortOpen:127.0.0.1:" & Port)
         Assert.Equal(0, R.Code)
         Assert.Contains("PortOpen.", R.Output)
 
         ' localhost goes through the name lookup.
-        Dim Closed = Start(Mono("PortClose:localhost:" & Port, "Wait:100", "GiveUp:20"))
-        Thread.Sleep(1500)
-        Assert.False(Closed.HasExited, "closed while listening")
-        Listener.Stop()
-        R = Finish(Closed)
+        R = WaitThrough(AddressOf Listener.Stop, "PortClose:localhost:" & Port)
         Assert.Equal(0, R.Code)
         Assert.Contains("PortClosed.", R.Output)
     End Sub

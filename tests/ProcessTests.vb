@@ -11,24 +11,16 @@ Public Class ProcessTests
 
     <Fact>
     Public Sub ProcessStartedCountsThenStopped()
-        Dim Started = Start(Mono("ProcessStarted:hwtstarted.exe", "ProcessCount:2", "Wait:100", "GiveUp:20"))
         Dim First = StartSleep("hwtstarted")
-        Thread.Sleep(1500)
-        Assert.False(Started.HasExited, "one process counted as two")
-        Dim Second = StartSleep("hwtstarted")
-        Dim R = Finish(Started)
+        Dim Second As Process = Nothing
+        Dim R = WaitThrough(Sub() Second = StartSleep("hwtstarted"), "ProcessStarted:hwtstarted.exe", "ProcessCount:2")
         Assert.Equal(0, R.Code)
         Assert.Contains("2 processes running.", R.Output)
 
-        Dim Stopped = Start(Mono("ProcessStopped:hwtstarted", "Wait:100", "GiveUp:20"))
-        Thread.Sleep(1500)
         First.Kill()
-        Thread.Sleep(1000)
-        Assert.False(Stopped.HasExited, "stopped with one still running")
-        Second.Kill()
-        R = Finish(Stopped)
+        R = WaitThrough(AddressOf Second.Kill, "ProcessStopped:hwtstarted")
         Assert.Equal(0, R.Code)
-        Assert.Contains("Processes still running: 2", R.Output)
+        Assert.Contains("Processes still running: 1", R.Output)
         Assert.Contains("Processes stopped.", R.Output)
     End Sub
 

@@ -46,6 +46,17 @@ Public Module Program
     End Function
 
     ''' <summary>
+    ''' Starts a wait, checks that it is still waiting, makes the change and reads how it ended.
+    ''' </summary>
+    Public Function WaitThrough(ByVal Change As Action, ParamArray Args() As String) As Result
+        Dim P = Start(Mono(Args.Concat({"Wait:100", "GiveUp:20"}).ToArray))
+        Thread.Sleep(1500)
+        Assert.False(P.HasExited, String.Join(" ", Args) & " ended before the change")
+        Change()
+        Return Finish(P)
+    End Function
+
+    ''' <summary>
     ''' Runs a helper command that a test needs, such as ip, and fails the test when it fails.
     ''' </summary>
     Public Sub Shell(ParamArray Words() As String)

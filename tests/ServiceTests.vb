@@ -17,19 +17,11 @@ Public Class ServiceTests
     <Fact>
     Public Sub ServiceStartedThenStopped()
         Shell(Cron, "stop")
-        Dim Started = Start(Mono("ServiceStarted:cron", "Wait:100", "GiveUp:20"))
-        Thread.Sleep(1500)
-        Assert.False(Started.HasExited, "started while stopped")
-        Shell(Cron, "start")
-        Dim R = Finish(Started)
+        Dim R = WaitThrough(Sub() Shell(Cron, "start"), "ServiceStarted:cron")
         Assert.Equal(0, R.Code)
         Assert.Contains("ServiceStarted.", R.Output)
 
-        Dim Stopped = Start(Mono("ServiceStopped:cron:" & Environment.MachineName, "Wait:100", "GiveUp:20"))
-        Thread.Sleep(1500)
-        Assert.False(Stopped.HasExited, "stopped while running")
-        Shell(Cron, "stop")
-        R = Finish(Stopped)
+        R = WaitThrough(Sub() Shell(Cron, "stop"), "ServiceStopped:cron:" & Environment.MachineName)
         Assert.Equal(0, R.Code)
         Assert.Contains("ServiceStopped.", R.Output)
     End Sub
