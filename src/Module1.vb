@@ -1157,7 +1157,7 @@ Quiet                                      Only write errors.
                     ' RoundtripKind keeps a Z or an offset given in the text. A missing date part
                     ' takes today, so 13:13 means today at 13:13.
                     SleepUntil = Date.Parse(GetString(Arg), CultureInfo.InvariantCulture, Globalization.DateTimeStyles.RoundtripKind)
-                    Console.WriteLine("SleepUntil:" & SleepUntil.ToString("O", CultureInfo.InvariantCulture))
+                    If Quiet = False Then Console.WriteLine("SleepUntil:" & SleepUntil.ToString("O", CultureInfo.InvariantCulture))
                     Continue For
                 Catch ex As Exception
                     ByeBye(ExitCodeEnum.ArgumentError, "DateTime wrong." & vbCrLf & ex.Message)

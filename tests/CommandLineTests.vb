@@ -31,7 +31,7 @@ Public Class CommandLineTests
     <Fact>
     Public Sub QuietPrintsNothingOnSuccess()
         ' Lower case and a dash: names are matched case-insensitively after the dashes are trimmed.
-        Dim R = Run(Mono("-quiet", "Time:1"))
+        Dim R = Run(Mono("-quiet", "DateTime:" & Date.Now.AddSeconds(2).ToString("HH:mm:ss")))
         Assert.Equal(0, R.Code)
         Assert.Equal("", R.Output)
     End Sub
