@@ -49,9 +49,12 @@ Public Module Program
     ''' Starts a wait, checks that it is still waiting, makes the change and reads how it ended.
     ''' </summary>
     Public Function WaitThrough(ByVal Change As Action, ParamArray Args() As String) As Result
-        Dim P = Start(Mono(Args.Concat({"Wait:100", "GiveUp:20"}).ToArray))
+        Return ChangeDuring(Start(Mono(Args.Concat({"Wait:100", "GiveUp:20"}).ToArray)), Change)
+    End Function
+
+    Public Function ChangeDuring(ByVal P As Process, ByVal Change As Action) As Result
         Thread.Sleep(1500)
-        Assert.False(P.HasExited, String.Join(" ", Args) & " ended before the change")
+        Assert.False(P.HasExited, String.Join(" ", P.StartInfo.ArgumentList) & " ended before the change")
         Change()
         Return Finish(P)
     End Function
