@@ -401,6 +401,8 @@ Quiet                                      Only write errors.
 
         Do
 
+            Reply = Nothing
+
             For Each PingIP As IPAddress In GetIPs()
 
                 WriteLineIfChanged(PingIP.ToString)
@@ -1154,9 +1156,9 @@ Quiet                                      Only write errors.
 
                 ToDo = ToDoEnum.SleepUntil
                 Try
-                    ' RoundtripKind keeps a Z or an offset given in the text. A missing date part
-                    ' takes today, so 13:13 means today at 13:13.
-                    SleepUntil = Date.Parse(GetString(Arg), CultureInfo.InvariantCulture, Globalization.DateTimeStyles.RoundtripKind)
+                    ' A Z or an offset given in the text is turned into local time, as Date.Now is. A
+                    ' missing date part takes today, so 13:13 means today at 13:13.
+                    SleepUntil = Date.Parse(GetString(Arg), CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None)
                     If Quiet = False Then Console.WriteLine("SleepUntil:" & SleepUntil.ToString("O", CultureInfo.InvariantCulture))
                     Continue For
                 Catch ex As Exception

@@ -54,6 +54,12 @@ Public Class NetworkTests
                 R = ChangeDuring(StartIn(Ns, "PingDown:127.0.0.1", "Wait:100", "GiveUp:20"), Sub() SetLink(Ns, "lo", "down"))
                 Assert.Equal(0, R.Code)
                 Assert.Contains("PingDown.", R.Output)
+
+                ' With no address left on lo, each Send throws; a reply seen before that does not count.
+                SetLink(Ns, "lo", "up")
+                R = ChangeDuring(StartIn(Ns, "PingDown:127.0.0.1", "Wait:100", "GiveUp:20"),
+                                 Sub() Shell("ip", "netns", "exec", Ns, "ip", "addr", "flush", "dev", "lo"))
+                Assert.Equal(0, R.Code)
             End Sub)
     End Sub
 
