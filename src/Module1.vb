@@ -113,9 +113,13 @@ Module Module1
 
         Console.WriteLine("hWaitFor - " & "2011 - Renmetix Sybetro")
 
-        For n As Integer = 0 To Console.WindowWidth - ("Release build: 2026-09-08".Length) Step 2
-            Console.Write(" ")
-        Next
+        Try
+            For n As Integer = 0 To Console.WindowWidth - ("Release build: 2026-09-08".Length) Step 2
+                Console.Write(" ")
+            Next
+        Catch exx As Exception
+
+        End Try
 
         Console.WriteLine("Release build: " & "2026-09-08")
 

@@ -9,6 +9,7 @@ Namespace System.ServiceProcess
     End Enum
 
     Public Class ServiceController
+        Inherits ComponentModel.Component
 
         Private Const ScriptFolder As String = "/etc/init.d"
         Private ReadOnly MachineName As String
