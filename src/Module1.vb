@@ -350,9 +350,9 @@ Quiet                                      Only write errors.
     '---------------------------SleepForSeconds--------------------------------
     Private Sub DoSleepForSeconds()
 
-        ' Counts from SleepTime_s down to 0 inclusive, sleeping one second after each step. Time:5
-        ' shows 5 down to 0.
-        For n As Integer = SleepTime_s To 0 Step -1
+        ' Counts from SleepTime_s down to 1, sleeping one second after each step. Time:5 shows 5
+        ' down to 1 and waits five seconds.
+        For n As Integer = SleepTime_s To 1 Step -1
 
             If Quiet = False Then
                 Console.Write(n.ToString("N0"))
