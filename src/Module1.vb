@@ -497,7 +497,7 @@ Quiet                                      Only write errors.
                         TC.SendTimeout = ConnectionTimeOut_ms
                         TC.ReceiveTimeout = ConnectionTimeOut_ms
 
-                        TC.Connect(TestIP, PortNumber)
+                        If TC.ConnectAsync(TestIP, PortNumber).Wait(ConnectionTimeOut_ms) = False Then Throw New TimeoutException
                     End Using
 
 
@@ -536,7 +536,7 @@ Quiet                                      Only write errors.
                     Using TC As New TcpClient(TestIP.AddressFamily)
                         TC.SendTimeout = ConnectionTimeOut_ms
                         TC.ReceiveTimeout = ConnectionTimeOut_ms
-                        TC.Connect(TestIP, PortNumber)
+                        If TC.ConnectAsync(TestIP, PortNumber).Wait(ConnectionTimeOut_ms) = False Then Throw New TimeoutException
                     End Using
 
                     PortIsClosed = False
