@@ -575,6 +575,7 @@ Quiet                                      Only write errors.
                     ' Prints the current status only when it changes, for example StartPending.
                     WriteLineIfChanged(SC.Status.ToString)
                 End If
+                SC.Dispose()
 
             Catch ex As Exception
                 ' Any error, such as an unknown service or an unreachable machine, ends with
@@ -601,6 +602,7 @@ Quiet                                      Only write errors.
                 Else
                     WriteLineIfChanged(SC.Status.ToString)
                 End If
+                SC.Dispose()
 
             Catch ex As Exception
                 ByeBye(ExitCodeEnum.OtherError, ex.Message)
