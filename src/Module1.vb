@@ -424,9 +424,8 @@ Quiet                                      Only write errors.
 
             Next
 
-            ' Status 0 is IPStatus.Success. PingReply exits on the first reply without waiting for
-            ' the window.
-            If Reply Is Nothing = False AndAlso Reply.Status = 0 Then
+            ' PingReply exits on the first reply without waiting for the window.
+            If Reply Is Nothing = False AndAlso Reply.Status = IPStatus.Success Then
 
                 If ToDo = ToDoEnum.PingReply Then
                     ByeBye(ExitCodeEnum.OK, "Ping Reply.")
