@@ -206,7 +206,7 @@ Quiet                                      Only write errors.
     ''' Runs on a timer thread. Environment.Exit in ByeBye ends the process while the main thread is
     ''' still inside its poll loop.
     ''' </summary>
-    Private Sub TotalTimeoutTimer_Elapsed(sender As Object, e As Timers.ElapsedEventArgs) Handles GiveUpTimer.Elapsed
+    Private Sub GiveUpTimer_Elapsed(sender As Object, e As Timers.ElapsedEventArgs) Handles GiveUpTimer.Elapsed
         ByeBye(ExitCodeEnum.GaveUp, "Gave up.")
     End Sub
 
